@@ -70,7 +70,7 @@ Class DOSOutputs
     ' We communicate to/from the new process using anonymous pipes.
     Private Declare Function CreatePipe Lib "kernel32" (ByRef phReadPipe As Integer, _
                                                         ByRef phWritePipe As Integer, _
-                                                        ByRef lpPipeAttributes As String, _
+                                                        ByRef lpPipeAttributes As SECURITY_ATTRIBUTES, _
                                                         ByVal nSize As Integer) As Integer
     Private Declare Function ReadFile Lib "kernel32" (ByVal hFile As Integer, _
                                                         ByVal lpBuffer As String, _
@@ -122,7 +122,7 @@ Class DOSOutputs
         Dim bytesRead As Integer
 
         Dim si As STARTUPINFO
-        Buffer = ""
+        Buffer = Space(256)
 
         ' An empty argument reuses the previous command. A non-empty one replaces it for later
         ' calls too.
@@ -146,6 +146,7 @@ Class DOSOutputs
             .lpSecurityDescriptor = 0
         End With
 
+        Retval = CreatePipe(ReadPipe, WritePipe, sa, 0)
         If Retval = 0 Then
             MsgBox("CreatePipe failed. Error: " & Err.LastDllError, MsgBoxStyle.Critical)
             Exit Function

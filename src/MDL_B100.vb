@@ -37,7 +37,7 @@ Module MDL_B100
         Dim DeviceTest As String
         Dim CurrentTime As Date
         Dim Filename As String = My.Application.Info.DirectoryPath & "\conf\" & Config & ".conf"
-        If Not FExists(Filename) Then
+        If Not FileExist(Filename) Then
             If Interattivo = True Then
                 MsgBox("NON esiste una configurazione di nome " & Config, MsgBoxStyle.Critical)
             Else
@@ -56,7 +56,7 @@ Module MDL_B100
         CurrentTime = Now
         ''''''''' Execute Pre jobs
         Filename = My.Application.Info.DirectoryPath & "\conf\" & Config & ".pre"
-        If FExists(Filename) Then
+        If FileExist(Filename) Then
             FileOpen(1, My.Application.Info.DirectoryPath & "\conf\" & Config & ".pre", OpenMode.Input)
             'Scan all line
             While EOF(1) = False
@@ -89,7 +89,7 @@ Module MDL_B100
         Catch ex As Exception
         End Try
         Filename = My.Application.Info.DirectoryPath & "\set.pwd"
-        If Not FExists(Filename) Then
+        If Not FileExist(Filename) Then
             FileOpen(1, My.Application.Info.DirectoryPath & "\set.pwd", OpenMode.Output)
             PrintLine(1, Password)
             FileClose(1)
@@ -164,7 +164,7 @@ Module MDL_B100
         FileClose(1)
 ContinuaA:
         Filename = My.Application.Info.DirectoryPath & "\log\" & Config.ToLower & ".doc"
-        If FExists(Filename) Then
+        If FileExist(Filename) Then
             Try
                 IO.File.Delete(My.Application.Info.DirectoryPath & "\log\" & Config.ToLower & ".doc")
             Catch ex As Exception
@@ -362,7 +362,7 @@ ContinuaA:
                 Try
                     'For Windows 2008 and systems without vssc.exe
                     Filename = My.Application.Info.DirectoryPath & "\bin\vscsc.exe"
-                    If FExists(Filename) Then
+                    If FileExist(Filename) Then
                         If InDebug = True Then
                             Dim DBG As String
                             DBG = ("Going to NO XP Sanpshot " & My.Application.Info.DirectoryPath & "\bin\vscsc.exe")
@@ -417,7 +417,7 @@ SH2008:
                 Writedebug(DBG)
             End If
             Filename = My.Application.Info.DirectoryPath & "\bin\vscsc.exe"
-            If FExists(Filename) Then
+            If FileExist(Filename) Then
                 'DOS VCSC
                 If InDebug = True Then
                     DeviceTest = ("Using VSS vscsc.exe")
@@ -459,7 +459,6 @@ SH2008:
                     Writedebug(DBG)
                 End If
                 If strOutput <> "" Then frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & strOutput
-                frmDOSOutput.ExecCommnad()
             Else
                 If InDebug = True Then
                     Dim DBG As String

@@ -11,7 +11,7 @@ Module MDL_Functions
     ''' Lpad("42", 5, "0") gives "00042" and Lpad("123456", 4, "0") gives "3456". Stringa is ByRef,
     ''' so the caller's variable ends up stripped and padded too.
     ''' </summary>
-    Public Function Lpad(ByRef Stringa, ByRef Lung As Short, ByRef Car) As Object
+    Public Function Lpad(ByRef Stringa As Object, ByRef Lung As Short, ByRef Car As Object) As Object
         ' aggiunge Lung-LEN(stringa) volte il carattere car a sinistra della stringa
         Dim i As Integer
 

@@ -1,0 +1,3 @@
+Public Class FrmDebug
+
+End Class

@@ -1,0 +1,3 @@
+Public Class FrmJob
+
+End Class
