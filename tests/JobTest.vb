@@ -36,9 +36,9 @@ Public Class JobTest
 
     Private Sub Esegui(ByVal ParamArray Conf As String())
         Scrivi(Path.Combine(Programma, "conf", "JOB.conf"), Conf)
-        Dim Programma_ As Process = AvviaJob(Programma, Dati, "JOB")
-        Assert.NotNull(Programma_)
-        Assert.Equal(0, Programma_.ExitCode)
+        Dim Avviato As Process = AvviaJob(Programma, Dati, "JOB")
+        Assert.NotNull(Avviato)
+        Assert.Equal(0, Avviato.ExitCode)
     End Sub
 
     <Fact>
