@@ -2,6 +2,7 @@ Public Class ComandiTest
 
     <Fact>
     Public Sub LOutputDelComandoArrivaNellaFinestra()
+        AttendiSchermo()
         Environment.SetEnvironmentVariable("PATH", Path.Combine(Radice, "stubs") & ":" & Environment.GetEnvironmentVariable("PATH"))
         frmDOSOutput.txtOutputs.Text = ""
         txtcmd = " cmd /C echo prima riga; echo seconda riga >&2"

@@ -4,6 +4,7 @@ Public Class ImpostazioniTest
 
     <Fact>
     Public Sub LeImpostazioniSalvateTornanoNellaFinestra()
+        AttendiSchermo()
         File.Delete(FileSet)
         frmDOSOutput.TxtIP.Text = "127.0.0.1"
         frmDOSOutput.TxtUser.Text = "backup"

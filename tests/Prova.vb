@@ -8,6 +8,20 @@ Module Prova
 
     Public ReadOnly Radice As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
 
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal Nome As IntPtr) As IntPtr
+
+    ''' <summary>
+    ''' Attende che il display di xvfb-run accetti una connessione, e la tiene aperta, prima che
+    ''' Windows Forms apra il suo: se quella prima apertura fallisce, nel processo delle prove
+    ''' nessuna finestra si può più creare.
+    ''' </summary>
+    Public Sub AttendiSchermo()
+        For Tentativo As Integer = 1 To 50
+            If XOpenDisplay(IntPtr.Zero) <> IntPtr.Zero Then Return
+            Sleep(200)
+        Next
+    End Sub
+
     Public Function NuovaCartella() As String
         Dim Cartella As String = Path.Combine(Path.GetTempPath(), "b100prova", Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Cartella)
