@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Net
-
 ''' <summary>
 ''' Stand-in for the B100 backup server, to try the agent on this machine. On 127.0.0.1 it runs
 ''' Debian's rsync as the daemon on port 873, with the writable module "agent" (user backup,
