@@ -76,7 +76,7 @@ Class DOSOutputs
                                                         ByVal lpBuffer As String, _
                                                         ByVal nNumberOfBytesToRead As Integer, _
                                                         ByRef lpNumberOfBytesRead As Integer, _
-                                                        ByVal lpOverlapped As String) As Integer
+                                                        ByVal lpOverlapped As Integer) As Integer
     Private Declare Function CreateProcessA Lib "kernel32" (ByVal lpApplicationName As Integer, _
                                                             ByVal lpCommandLine As String, _
                                                             ByRef lpProcessAttributes As SECURITY_ATTRIBUTES, _
@@ -178,6 +178,8 @@ Class DOSOutputs
         ' Only a return of exactly 1 counts as success.
         If Retval <> 1 Then
             MsgBox("File o comando non trovato", MsgBoxStyle.Critical)
+            CloseHandle(ReadPipe)
+            CloseHandle(WritePipe)
             Exit Function
         End If
 

@@ -46,7 +46,7 @@ Module MDL_B100
             Exit Sub
         End If
         X = Now
-        UUID = X.ToString("yyyyMMddhhmmss")
+        UUID = X.ToString("yyyyMMddHHmmss")
         If InDebug = True Then
             DeviceTest = ("UUID:" & UUID)
             Writedebug(DeviceTest)
@@ -134,7 +134,7 @@ Module MDL_B100
             Select Case Mid(RLine, 1, 5)
                 Case "TWOWA" 'We shoul use --delete On rsync
                     'Add Delete parameter to command
-                    txtcmd = txtcmd & " --delete "
+                    txtcmd = Replace(txtcmd, "rsync.exe ", "rsync.exe --delete ")
                 Case "DIFFE"
                     If RLine <> "DIFFE=0" Then
                         Dim GiornoCorrente As String
@@ -452,7 +452,7 @@ SH2008:
                 txtcmd = " -exec=""" & My.Application.Info.DirectoryPath & "\bin\shadow.cmd"" " & StrOldDrive
                 Dim strOutput As String = ""
                 Dim strError As String = ""
-                ExecuteInteractive(My.Application.Info.DirectoryPath & "\bin\vscsc.exe", txtcmd, strError, frmDOSOutput.txtOutputs.Text)
+                ExecuteInteractive(My.Application.Info.DirectoryPath & "\bin\vscsc.exe", txtcmd, strOutput, strError)
                 If InDebug = True Then
                     Dim DBG As String
                     DBG = ("Snashot result for " & StrOldDrive & " :" & frmDOSOutput.txtOutputs.Text)
@@ -782,9 +782,9 @@ SH2003:
 
         StatusCode = Risultato
         QueryResult = StatusCode
-        If QueryResult.StartsWith("2") Then
+        If QueryResult.StartsWith("2") And StatusCode >= 200 Then
             Return True
-        ElseIf QueryResult.StartsWith("3") Then
+        ElseIf QueryResult.StartsWith("3") And StatusCode >= 300 Then
             Return True
         ElseIf QueryResult.StartsWith("4") Then
             Return False
@@ -797,7 +797,7 @@ SH2003:
                 Return True
             End If
             Return False
-        ElseIf QueryResult.ToString = "1" Then
+        ElseIf StatusCode >= 1 And StatusCode <= 3 Then
             Return False
         Else
             ' Unknown
@@ -927,8 +927,9 @@ SH2003:
         ' Given that is is started without a window so you cannot terminate it  
         ' on the desktop, it must terminate itself or you can do it programmatically from this application using the Kill method.
 
+        Dim LetturaErrori As Tasks.Task(Of String) = myProcess.StandardError.ReadToEndAsync()
         strOutput = myProcess.StandardOutput.ReadToEnd()
-        strError = myProcess.StandardError.ReadToEnd()
+        strError = LetturaErrori.Result
         myProcess.WaitForExit()
 
     End Sub

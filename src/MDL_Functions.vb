@@ -106,6 +106,7 @@ Module MDL_Functions
                 End If
                 Cont = Cont + 1   'incrementa il controllore
             Else
+                Equa = Equa - Cont + 1
                 Cont = 1        'resetta il controllore di contatore
             End If
         Next
@@ -168,6 +169,7 @@ Module MDL_Functions
                 End If
                 ContaStr = ContaStr + 1   '------------------------------------incrementa il controllore
             Else
+                EquaLen = EquaLen - ContaStr + 1
                 ContaStr = 1        '------------------------------------resetta il controllore di contatore
             End If
 
@@ -187,11 +189,11 @@ Module MDL_Functions
             If File.Exists(ToCreate) Then
                 File.Delete(ToCreate)
             End If
-            Dim ToCreateFS As FileStream = File.Create(ToCreate, 1024)
-            ' GetBytes returns no byte order mark, so the file starts directly with the text.
-            Dim MyContent As Byte() = New UTF8Encoding(True).GetBytes(Contenuto)
-            ToCreateFS.Write(MyContent, 0, MyContent.Length)
-            ToCreateFS.Close()
+            Using ToCreateFS As FileStream = File.Create(ToCreate, 1024)
+                ' GetBytes returns no byte order mark, so the file starts directly with the text.
+                Dim MyContent As Byte() = New UTF8Encoding(True).GetBytes(Contenuto)
+                ToCreateFS.Write(MyContent, 0, MyContent.Length)
+            End Using
         Catch ex As Exception
             ' Any failure is swallowed. It is reported only when Interattivo is set.
             If Interattivo Then MsgBox("Create File Error " & ex.ToString, MsgBoxStyle.Exclamation)

@@ -141,6 +141,7 @@ Module MDL_INI
         Else
             RegKeyExists = True
         End If
+        ChiaveReg.Close()
     End Function
 
 End Module

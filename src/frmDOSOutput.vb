@@ -18,7 +18,11 @@ Public Class frmDOSOutput
         TxtUser.Text = User
         TxtPassword.Text = Password
         ChkShadow.Checked = UseShadow
-        If Interattivo = False Then DoJob(Mid(Command(), 2))
+        If Interattivo = False Then
+            DoJob(Mid(Command(), 2))
+            ' SendLog chiude il programma alla fine del job; se il job si ferma prima, si chiude qui.
+            End
+        End If
     End Sub
 
     Private Sub BtnSalva_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnSalva.Click

@@ -282,7 +282,7 @@ int CreateProcessA(int application, const char *command_line, SECURITY_ATTRIBUTE
 }
 
 /* Windows' ReadFile does not end the text it reads: the caller's buffer keeps its length. */
-int ReadFile(int handle, char *buffer, int count, int *bytes_read, const char *overlapped)
+int ReadFile(int handle, char *buffer, int count, int *bytes_read, int overlapped)
 {
     ssize_t got;
     (void)overlapped;

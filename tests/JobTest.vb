@@ -69,6 +69,14 @@ Public Class JobTest
         Assert.True(File.Exists(Ricevuta & "/due/b.txt"))
         Assert.False(File.Exists("/cygdrive/B"))
         Assert.False(Directory.Exists("/cygdrive/B"))
+
+        ' Molti errori di rsync (cartelle che non ci sono) non bloccano il job.
+        Dim Cartelle As New List(Of String) From {DiscoC(Sorgente & "/uno")}
+        For N As Integer = 1 To 400
+            Cartelle.Add(DiscoC(Sorgente & "/manca" & N & New String("x"c, 200)))
+        Next
+        Scrivi(Path.Combine(Programma, "conf", "JOB.files"), Cartelle.ToArray())
+        Esegui()
     End Sub
 
     <Fact>
@@ -97,12 +105,18 @@ Public Class JobTest
         Esegui("TWOWA=1")
         Assert.False(File.Exists(Ricevuto("") & "/uno/nuovo.txt"))
         Assert.True(File.Exists(Ricevuto("") & "/uno/a.txt"))
+
+        ' TWOWA prima di WEEKD: la cartella del giorno resta la destinazione.
+        Esegui("TWOWA=1", "WEEKD=1")
+        Assert.False(File.Exists(Ricevuto(Now.ToString("ddd")) & "/uno/nuovo.txt"))
+        Assert.True(File.Exists(Ricevuto(Now.ToString("ddd")) & "/uno/a.txt"))
     End Sub
 
     <Fact>
-    Public Sub SenzaConfigurazioneIlJobNonParte()
+    Public Sub SenzaConfigurazioneOServerIlJobSiFerma()
         Dim Registro As String = NuovaCartella()
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Registro)
+        Dim Voci = Function() String.Join("", Directory.GetFiles(Registro, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
         Scrivi(Path.Combine(My.Application.Info.DirectoryPath, "conf", "MANCA.pre"), "echo prima > """ & Sorgente & "/pre.txt""")
         Interattivo = False
         Try
@@ -111,8 +125,12 @@ Public Class JobTest
             Interattivo = True
         End Try
         Assert.False(File.Exists(Sorgente & "/pre.txt"))
-        Dim Voci As String = String.Join("", Directory.GetFiles(Registro, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
-        Assert.Contains("NON esiste una configurazione di nome MANCA", Voci)
+        Assert.Contains("NON esiste una configurazione di nome MANCA", Voci())
+
+        ' Il server non risponde: il job senza utente lo scrive nel registro e si chiude.
+        Scrivi(Path.Combine(Programma, "set"), "[MAIN]", "IP=127.0.0.2", "USER=backup", "PASS=b100", "SHADOW=0")
+        Esegui()
+        Assert.Contains("Il server di backup non risponde", Voci())
     End Sub
 
 End Class
