@@ -64,7 +64,7 @@ Module MDL_B100
                 If RLine <> "" Then
                     txtcmd = " cmd /C " & RLine
                     If Interattivo = True Then frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & RLine & vbNewLine
-                    frmDOSOutput.ExecCommnad()
+                    frmDOSOutput.ExecCommand()
                 End If
             End While
             FileClose(1)
@@ -392,7 +392,7 @@ ContinuaA:
                         TempCommand = Mid(StrNewDrive, 1, 1) & Mid(My.Application.Info.DirectoryPath, 2, Len(TempCommand) - 1)
                         txtcmd = Replace(txtcmd, TempCommand, My.Application.Info.DirectoryPath, 1, -1, CompareMethod.Text)
                         UseSnapshot = True
-                        frmDOSOutput.ExecCommnad()
+                        frmDOSOutput.ExecCommand()
                         ' Remove the mount and delete the snapshot.
                         If MM.DriveUnMount(StrNewDrive, ss.DeviceName) = 0 Then
                             Console.WriteLine("Failed to remove " & StrNewDrive & " from snapshot.")
@@ -475,7 +475,7 @@ SH2003:
                 DBG = ("Without SNAPSHOT ")
                 Writedebug(DBG)
             End If
-            frmDOSOutput.ExecCommnad()
+            frmDOSOutput.ExecCommand()
         End If
         '''''''' Execute Post JOb
         Filename = My.Application.Info.DirectoryPath & "\conf\" & Config & ".post"
@@ -486,7 +486,7 @@ SH2003:
                 RLine = LineInput(1)
                 If RLine <> "" Then
                     txtcmd = " cmd /C " & RLine
-                    frmDOSOutput.ExecCommnad()
+                    frmDOSOutput.ExecCommand()
                 End If
             End While
             FileClose(1)

@@ -37,10 +37,10 @@ Module MDL_INI
         LeggiINI = Left(Risposta, Lunghezza)
     End Function
 
-    Public Sub SciriviINI(ByRef Capitolo As Object, ByRef Datoa As String, ByRef Valore As String)
+    Public Sub ScriviINI(ByRef Capitolo As Object, ByRef Dato As String, ByRef Valore As String)
         Dim Risultato As Object
 
-        Risultato = WritePrivateProfileString(Capitolo, Datoa, Valore, My.Application.Info.DirectoryPath & "\set")
+        Risultato = WritePrivateProfileString(Capitolo, Dato, Valore, My.Application.Info.DirectoryPath & "\set")
     End Sub
 
     ''' <summary>

@@ -37,7 +37,7 @@ Public Class frmDOSOutput
     ''' <summary>
     ''' Esegue il comando in txtcmd e ne accoda l'output a txtOutputs man mano che arriva.
     ''' </summary>
-    Public Sub ExecCommnad()
+    Public Sub ExecCommand()
         Comando = New DOSOutputs
         Comando.ExecuteCommand(txtcmd)
     End Sub

@@ -32,9 +32,9 @@ Public Class ImpostazioniTest
         Assert.Equal("predefinito", LeggiINI("MAIN", "PASS", "predefinito"))
         Assert.Equal("predefinito", LeggiINI("NESSUNA", "IP", "predefinito"))
 
-        SciriviINI("MAIN", "PASS", "nuova")
-        SciriviINI("MAIN", "IP", "127.0.0.3")
-        SciriviINI("NUOVA", "CHIAVE", "valore")
+        ScriviINI("MAIN", "PASS", "nuova")
+        ScriviINI("MAIN", "IP", "127.0.0.3")
+        ScriviINI("NUOVA", "CHIAVE", "valore")
         Assert.Equal("nuova", LeggiINI("MAIN", "PASS", ""))
         Assert.Equal("127.0.0.3", LeggiINI("MAIN", "IP", ""))
         Assert.Equal("backup", LeggiINI("MAIN", "USER", ""))
