@@ -27,7 +27,7 @@ Module MDL_B100
         Dim StrOldDrive As String
         Dim StrNewDrive As String
         Dim TempCommand As String
-        Dim P1 As String
+        Dim ShadowCmd As String
         Dim GiornoRichiesto As String
         Dim TimeStart As String 'Job starting time
         Dim X As DateTime
@@ -211,7 +211,7 @@ ContinuaA:
             End If
         Else
             frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "VSS is Enabled " & vbNewLine
-            Dim MM As New myWIN32API
+            Dim Win32API As New myWIN32API
             StrOldDrive = "C:"
             StrNewDrive = "X:"  'Default Drive
             DriveLetterTest = "B:\"
@@ -378,7 +378,7 @@ ContinuaA:
 
                     frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "XP Creo Snapshot di (" & ss.DeviceName & ")" & vbNewLine
 
-                    If MM.DriveMount(StrNewDrive, ss.DeviceName) = 0 Then
+                    If Win32API.DriveMount(StrNewDrive, ss.DeviceName) = 0 Then
                         Console.WriteLine("Fallito il mount di " & StrNewDrive & ss.DeviceName)
                         frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "Fallito il mount di " & StrNewDrive & ss.DeviceName & vbNewLine
                     Else
@@ -394,7 +394,7 @@ ContinuaA:
                         UseSnapshot = True
                         frmDOSOutput.ExecCommand()
                         ' Remove the mount and delete the snapshot.
-                        If MM.DriveUnMount(StrNewDrive, ss.DeviceName) = 0 Then
+                        If Win32API.DriveUnMount(StrNewDrive, ss.DeviceName) = 0 Then
                             Console.WriteLine("Failed to remove " & StrNewDrive & " from snapshot.")
                         End If
                         ss.Delete()
@@ -436,13 +436,13 @@ SH2008:
                 TempCommand = Mid(StrNewDrive, 1, 1) & Mid(My.Application.Info.DirectoryPath, 2, Len(TempCommand) - 1)
                 txtcmd = Replace(txtcmd, TempCommand, My.Application.Info.DirectoryPath, 1, -1, CompareMethod.Text)
                 'We Should Write a Temp File in /bin For execute on vsc call
-                P1 = "bin\dosdev.exe " & Mid(StrNewDrive, 1, 1) & ": %1" & vbNewLine
-                P1 = P1 & txtcmd & vbNewLine
-                P1 = P1 & "bin\dosdev.exe /D " & Mid(StrNewDrive, 1, 1) & ":"
+                ShadowCmd = "bin\dosdev.exe " & Mid(StrNewDrive, 1, 1) & ": %1" & vbNewLine
+                ShadowCmd = ShadowCmd & txtcmd & vbNewLine
+                ShadowCmd = ShadowCmd & "bin\dosdev.exe /D " & Mid(StrNewDrive, 1, 1) & ":"
                 'Now we should call vcsc.exe
                 txtcmd = My.Application.Info.DirectoryPath & "\bin\vscsc.exe -exec=bin\shadow.cmd " & StrOldDrive
                 UseSnapshot = True
-                CreateFile(My.Application.Info.DirectoryPath & "\bin\shadow.cmd", P1)
+                CreateFile(My.Application.Info.DirectoryPath & "\bin\shadow.cmd", ShadowCmd)
                 frmDOSOutput.txtOutputs.Text = "Execute Shadow Backup"
                 If InDebug = True Then
                     Dim DBG As String
@@ -835,26 +835,26 @@ SH2003:
 #Region "UTIL"
 
     Public Function NumDateToString(ByVal Giorno As Integer) As String
-        Dim TempMese As String = ""
+        Dim TempGiorno As String = ""
         Select Case Giorno
             Case 1 'lunedì
-                TempMese = "lun"
+                TempGiorno = "lun"
             Case 2
-                TempMese = "mar"
+                TempGiorno = "mar"
             Case 3
-                TempMese = "mer"
+                TempGiorno = "mer"
             Case 4
-                TempMese = "gio"
+                TempGiorno = "gio"
             Case 5
-                TempMese = "ven"
+                TempGiorno = "ven"
             Case 6
-                TempMese = "sab"
+                TempGiorno = "sab"
             Case 0, 7
-                TempMese = "dom"
+                TempGiorno = "dom"
             Case Else
-                TempMese = "unknow"
+                TempGiorno = "unknow"
         End Select
-        Return TempMese
+        Return TempGiorno
     End Function
     Function MapStatusCodeToString(ByVal StatusCode As Integer) As String
         Try
