@@ -30,11 +30,9 @@ Module MDL_B100
         Dim ShadowCmd As String
         Dim GiornoRichiesto As String
         Dim TimeStart As String 'Job starting time
-        Dim X As DateTime
         TimeStart = Format(Now, "yyyyMMddHHmmss")
         'Check Config Exsist
         UseSnapshot = False
-        Dim DeviceTest As String
         Dim CurrentTime As Date
         Dim Filename As String = My.Application.Info.DirectoryPath & "\conf\" & Config & ".conf"
         If Not FileExist(Filename) Then
@@ -45,11 +43,9 @@ Module MDL_B100
             End If
             Exit Sub
         End If
-        X = Now
-        UUID = X.ToString("yyyyMMddHHmmss")
+        UUID = Now.ToString("yyyyMMddHHmmss")
         If InDebug = True Then
-            DeviceTest = ("UUID:" & UUID)
-            Writedebug(DeviceTest)
+            Writedebug("UUID:" & UUID)
         End If
         '*********************************************Snapshot stuff *********************************
         LogDire = My.Application.Info.DirectoryPath & "/log/" & LCase(Config) & ".doc "
@@ -105,8 +101,7 @@ Module MDL_B100
             End If
         End While
         If InDebug = True Then
-            DeviceTest = ("Paths to copy are " & PathtoCopy)
-            Writedebug(DeviceTest)
+            Writedebug("Paths to copy are " & PathtoCopy)
         End If
         FileClose(1)
 
@@ -149,8 +144,7 @@ Module MDL_B100
                         End If
                         FileClose(1)
                         If InDebug = True Then
-                            DeviceTest = ("Exec:")
-                            Writedebug(DeviceTest)
+                            Writedebug("Exec:")
                             Writedebug(txtcmd)
                         End If
                         GoTo ContinuaA
@@ -185,8 +179,7 @@ ContinuaA:
             Exit Sub
         End If
         If InDebug = True Then
-            DeviceTest = ("Il server di backup " & LinuxServerIP & " Risponde")
-            Writedebug(DeviceTest)
+            Writedebug("Il server di backup " & LinuxServerIP & " Risponde")
         End If
 
         If WebNavigateTO("http://" & LinuxServerIP & "/adm/api/noauth_backupagent/&START=1&PC=" & Environ("computername") & "&PATCH=1&JOB=" & Config & "&UUID=" & UUID & "&VER=" & SoftwareVER & "&TIMESTART=" & TimeStart) = False Then
@@ -197,8 +190,7 @@ ContinuaA:
             End If
         Else
             If InDebug = True Then
-                DeviceTest = ("Creo le Directory Remote via API " & LinuxServerIP & " ")
-                Writedebug(DeviceTest)
+                Writedebug("Creo le Directory Remote via API " & LinuxServerIP & " ")
             End If
         End If
 
@@ -206,8 +198,7 @@ ContinuaA:
         If UseShadow = False Then
             frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "VSS is Disabled" & vbNewLine
             If InDebug = True Then
-                DeviceTest = ("Shadow Copy is Disabled")
-                Writedebug(DeviceTest)
+                Writedebug("Shadow Copy is Disabled")
             End If
         Else
             frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "VSS is Enabled " & vbNewLine
@@ -249,8 +240,7 @@ ContinuaA:
                 End If
             End If
             If InDebug = True Then
-                DeviceTest = ("Assegnata la lettera temporanea " & StrNewDrive)
-                Writedebug(DeviceTest)
+                Writedebug("Assegnata la lettera temporanea " & StrNewDrive)
             End If
             frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "Assegnata la lettera temporanea " & StrNewDrive & vbNewLine
             'Search for drive letter for SNAPSHOT
@@ -364,10 +354,7 @@ ContinuaA:
                     Filename = My.Application.Info.DirectoryPath & "\bin\vscsc.exe"
                     If FileExist(Filename) Then
                         If InDebug = True Then
-                            Dim DBG As String
-                            DBG = ("Going to NO XP Sanpshot " & My.Application.Info.DirectoryPath & "\bin\vscsc.exe")
-
-                            Writedebug(DBG)
+                            Writedebug("Going to NO XP Sanpshot " & My.Application.Info.DirectoryPath & "\bin\vscsc.exe")
                         End If
                         frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "Not XP " & vbNewLine
                         GoTo SH2008
@@ -412,24 +399,19 @@ ContinuaA:
             GoTo SH2003
 SH2008:
             If InDebug = True Then
-                Dim DBG As String
-                DBG = ("Backup on non XP PC With VSS")
-                Writedebug(DBG)
+                Writedebug("Backup on non XP PC With VSS")
             End If
             Filename = My.Application.Info.DirectoryPath & "\bin\vscsc.exe"
             If FileExist(Filename) Then
                 'DOS VCSC
                 If InDebug = True Then
-                    DeviceTest = ("Using VSS vscsc.exe")
-                    Writedebug(DeviceTest)
+                    Writedebug("Using VSS vscsc.exe")
                 End If
                 frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "Creating VSS 2003+" & vbNewLine
                 ' Replace cdrive on final exec comand
                 txtcmd = Replace(txtcmd, SnapshotDrive & ":\", "/cygdrive/" & Mid(StrNewDrive, 1, 1) & "/", 1, -1, CompareMethod.Text)
                 If InDebug = True Then
-                    Dim DBG As String
-                    DBG = ("Backup Command = " & txtcmd)
-                    Writedebug(DBG)
+                    Writedebug("Backup Command = " & txtcmd)
                 End If
                 ''' sostituisce la lettera del drive con la nuova Lettera temporanea
                 TempCommand = My.Application.Info.DirectoryPath
@@ -445,25 +427,19 @@ SH2008:
                 CreateFile(My.Application.Info.DirectoryPath & "\bin\shadow.cmd", ShadowCmd)
                 frmDOSOutput.txtOutputs.Text = "Execute Shadow Backup"
                 If InDebug = True Then
-                    Dim DBG As String
-                    DBG = ("Starting command " & txtcmd.ToString)
-                    Writedebug(DBG)
+                    Writedebug("Starting command " & txtcmd)
                 End If
                 txtcmd = " -exec=""" & My.Application.Info.DirectoryPath & "\bin\shadow.cmd"" " & StrOldDrive
                 Dim strOutput As String = ""
                 Dim strError As String = ""
                 ExecuteInteractive(My.Application.Info.DirectoryPath & "\bin\vscsc.exe", txtcmd, strOutput, strError)
                 If InDebug = True Then
-                    Dim DBG As String
-                    DBG = ("Snashot result for " & StrOldDrive & " :" & frmDOSOutput.txtOutputs.Text)
-                    Writedebug(DBG)
+                    Writedebug("Snashot result for " & StrOldDrive & " :" & frmDOSOutput.txtOutputs.Text)
                 End If
                 If strOutput <> "" Then frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & strOutput
             Else
                 If InDebug = True Then
-                    Dim DBG As String
-                    DBG = ("Erro Can not find vscsc.exe to create VSS")
-                    Writedebug(DBG)
+                    Writedebug("Erro Can not find vscsc.exe to create VSS")
                 End If
                 frmDOSOutput.txtOutputs.Text = frmDOSOutput.txtOutputs.Text & "Error Can Not Find:" & My.Application.Info.DirectoryPath & "\bin\vscsc.exe" & vbNewLine
             End If
@@ -471,9 +447,7 @@ SH2003:
         End If
         If UseSnapshot = False Then
             If InDebug = True Then
-                Dim DBG As String
-                DBG = ("Without SNAPSHOT ")
-                Writedebug(DBG)
+                Writedebug("Without SNAPSHOT ")
             End If
             frmDOSOutput.ExecCommand()
         End If
@@ -511,9 +485,7 @@ SH2003:
         txtcmd = "netsyncAAA.exe -R --toroot --password " & Password & " """ & LogPath & ".doc"" "
         txtcmd = txtcmd & " rsync://" & User & "@" & LinuxServerIP & "/agent"
         If InDebug = True Then
-            Dim DBG As String
-            DBG = ("Rsync:")
-            Writedebug(DBG)
+            Writedebug("Rsync:")
             Writedebug(txtcmd)
         End If
         ' Shell used for netsync for Windows
@@ -554,9 +526,7 @@ SH2003:
         txtcmd = "bin\rsync.exe --password-file=set.pwd --perms " & """" & LCase(LogPath) & ".doc"" "
         txtcmd = txtcmd & " " & User & "@" & LinuxServerIP & "::agent/" & Environ("computername")
         If InDebug = True Then
-            Dim DBG As String
-            DBG = ("Rsync:")
-            Writedebug(DBG)
+            Writedebug("Rsync:")
             Writedebug(txtcmd)
         End If
         Shell(txtcmd, AppWinStyle.MinimizedFocus)

@@ -73,7 +73,7 @@ Module MDL_Functions
         VettStr2 = ""
 
         'assegna alla variabile lung il nr. di caratteri da estrarre
-        Vai = Val(Len(Carattere))
+        Vai = Len(Carattere)
 
         'carica solo la parte utile della stringa in una matrice appoggio
         ReDim VettStr(1000)
@@ -137,7 +137,7 @@ Module MDL_Functions
         ControlloPos = ""
 
 
-        ControlloCar = Val(Len(TestoDaCercare))
+        ControlloCar = Len(TestoDaCercare)
 
         '--- carica solo la parte utile della stringa in una matrice appoggio
 

@@ -19,11 +19,11 @@ Public Class myWIN32API
     Public Function DriveMount(ByVal driveLetter As String, ByVal mountPath As String) As Integer
         Dim rval As Integer = 0
         Try
-            rval = CInt(DefineDosDevice(0, driveLetter, mountPath))
+            rval = DefineDosDevice(0, driveLetter, mountPath)
         Catch ex As Exception
 
         End Try
-        Return CInt(rval)
+        Return rval
     End Function
 
     Public Function DriveUnMount(ByVal driveLetter As String, ByVal mountPath As String) As Integer
@@ -31,10 +31,10 @@ Public Class myWIN32API
         Try
             ' Exact match removes only the mapping whose target equals mountPath. The flags are
             ' distinct bits, so adding them equals Or.
-            rval = CInt(DefineDosDevice(DDD_REMOVE_DEFINITION + DDD_EXACT_MATCH_ON_REMOVE, driveLetter, mountPath))
+            rval = DefineDosDevice(DDD_REMOVE_DEFINITION + DDD_EXACT_MATCH_ON_REMOVE, driveLetter, mountPath)
         Catch ex As Exception
 
         End Try
-        Return CInt(rval)
+        Return rval
     End Function
 End Class
