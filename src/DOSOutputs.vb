@@ -192,7 +192,7 @@ Class DOSOutputs
 
         Do
             '  bytesRead will contain number of characters placed in buffer
-            Retval = ReadFile(ReadPipe, Buffer, STARTF_USESTDHANDLES, bytesRead, 0)
+            Retval = ReadFile(ReadPipe, Buffer, Len(Buffer), bytesRead, 0)
 
             ' Accumulate all of the outputs
             mOutputs = mOutputs & Left(Buffer, bytesRead)
