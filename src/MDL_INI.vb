@@ -25,13 +25,13 @@ Module MDL_INI
     ''' Reads from the file "set", with no extension, in the executable's folder. The default is
     ''' returned when the section or key is missing. Values longer than 254 characters are cut.
     ''' </summary>
-    Public Function LeggiINI(ByVal Capitolo As String, ByVal Dato As String, ByVal Default_Renamed As String) As String
+    Public Function LeggiINI(ByVal Capitolo As String, ByVal Dato As String, ByVal Predefinito As String) As String
         ' The API writes into this buffer, so it must be at least as long as the 255 passed as
         ' nSize.
         Dim Risposta As String = New String(" "c, 255)
         Dim Lunghezza As Short
 
-        Lunghezza = GetPrivateProfileString(Capitolo, Dato, Default_Renamed, Risposta, 255, My.Application.Info.DirectoryPath & "\set")
+        Lunghezza = GetPrivateProfileString(Capitolo, Dato, Predefinito, Risposta, 255, My.Application.Info.DirectoryPath & "\set")
         ' The API returns the count of characters copied without the terminator, which trims the
         ' padding.
         LeggiINI = Left(Risposta, Lunghezza)
